@@ -4,7 +4,7 @@
 set -e
 cd "$(dirname "$0")"
 run=$PWD/.run
-rm -rf "$run" && mkdir -p "$run/mail"
+rm -rf "$run" && mkdir -p "$run"
 export MONO_IOMAP=all MAIL_DIR=$run/mail SITE=http://127.0.0.1:8080/jobs.ashx
 dotnet build src/App.vbproj -nologo -v q
 dotnet build stubs/SqlServer -nologo -v q
