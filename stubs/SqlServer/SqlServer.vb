@@ -13,7 +13,7 @@ Module SqlServer
     Dim lastID As Decimal = 0
     ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34}
     ReadOnly DecimalType As Byte() = {&H6A, 17, 18, 0}
-    ReadOnly NVarCharType As Byte() = {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34}
+    ReadOnly NVarCharType As Byte() = New Byte() {&HE7, &H40, &H1F}.Concat(Collation).ToArray()
 
     Sub Main(args As String())
         Dim listener As New TcpListener(IPAddress.Loopback, CInt(args(0)))
@@ -84,7 +84,7 @@ Module SqlServer
             Dim paramName = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
             Dim output = (r.ReadByte() And 1) = 1
             Dim type = r.ReadByte()
-            Dim typeInfo = {type}.Concat(r.ReadBytes(If(type = &H6A OrElse type = &H6C, 3, 7))).ToArray()
+            Dim typeInfo = {type}.Concat(r.ReadBytes(If(IsDecimal(type), 3, 7))).ToArray()
             p(paramName) = ReadValue(r, typeInfo)
             If output Then outputs.Add((p.Count - 1, paramName, typeInfo))
         Loop
@@ -138,7 +138,7 @@ Module SqlServer
     End Function
 
     Function ReadValue(r As BinaryReader, typeInfo As Byte()) As Object
-        If typeInfo(0) = &H6A OrElse typeInfo(0) = &H6C Then
+        If IsDecimal(typeInfo(0)) Then
             Dim n = r.ReadByte()
             If n = 0 Then Return Nothing
             Dim positive = r.ReadByte() = 1
@@ -150,7 +150,7 @@ Module SqlServer
     End Function
 
     Sub WriteValue(w As BinaryWriter, typeInfo As Byte(), value As Object)
-        If typeInfo(0) = &H6A OrElse typeInfo(0) = &H6C Then
+        If IsDecimal(typeInfo(0)) Then
             If value Is Nothing Then w.Write(CByte(0)) : Exit Sub
             Dim bits = Decimal.GetBits(Decimal.Round(value, typeInfo(3)))
             w.Write(CByte(17)) : w.Write(CByte(If(value < 0, 0, 1)))
@@ -165,6 +165,10 @@ Module SqlServer
             w.Write(CUShort(bytes.Length)) : w.Write(bytes)
         End If
     End Sub
+
+    Function IsDecimal(type As Byte) As Boolean
+        Return type = &H6A OrElse type = &H6C ' DECIMALN, NUMERICN
+    End Function
 
     Function TextEncoding(typeInfo As Byte()) As Encoding
         Return If((typeInfo(0) And &H40) <> 0, Encoding.Unicode, Encoding.Latin1)
