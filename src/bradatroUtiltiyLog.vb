@@ -76,6 +76,9 @@ Public Class bradatroUtiltiyLog
 
         Catch ex As Exception
             '==== End of the body of the functionality
+            If (conn.State = ConnectionState.Open) Then
+                conn.Close()
+            End If
 
             Throw New ApplicationException("Data error. cartUtil-CartUpdate")
 
@@ -412,7 +415,7 @@ Public Class bradatroUtiltiyLog
             smtp.Host = WebConfigurationManager.AppSettings.Item("SmtpServer")
             Dim eFrom As String = "admin@" & smtp.Host
             Dim eToO As String = eTo
-            Dim eSub As String = "User Password Information"
+            Dim eSub As String = "File Upload From BroadCast Image Admin"
             myMsg = New MailMessage(eFrom, eToO, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
                 "<tr><td bgColor='White'><img src='" & WebConfigurationManager.AppSettings.Item("systemImageFolderUrl") & "header.gif'></td></tr>" & _
                 "<tr><td>The following file has been uploaded to our server<br>" & eMsg & _
@@ -450,6 +453,7 @@ Public Class bradatroUtiltiyLog
             myMsg.IsBodyHtml = True
 
             smtp.Send(myMsg)
+            a.Dispose()
             Return True
         Catch ex As Exception
             Throw ex
