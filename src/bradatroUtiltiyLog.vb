@@ -13,11 +13,9 @@ Public Class bradatroUtiltiyLog
 
     ' *************************Begin of selectLogInfo *****************************************
     Public Function selectLogInfo() As DataSet
-        Dim cmdGet As SqlClient.SqlCommand
         Dim daGet As SqlClient.SqlDataAdapter
         Dim conn As SqlClient.SqlConnection
 
-        Dim objDS As New DataSet      ' *** Used to return 
         '  *****Open Database connection
         conn = globConn
 
@@ -51,7 +49,6 @@ Public Class bradatroUtiltiyLog
         conn = globConn
         cmdPut = New SqlClient.SqlCommand("spInsertUserLogInfo", conn)
 
-        Dim my_DS As New DataSet
 
         '*** Update the database
         Try
@@ -210,7 +207,6 @@ Public Class bradatroUtiltiyLog
         Dim conn As SqlClient.SqlConnection
         Dim daGet As SqlClient.SqlDataAdapter
 
-        Dim my_DS As New DataSet      ' *** Used to return 
         '  *****Open Database connection
         conn = globConn
 
