@@ -353,9 +353,7 @@ Public Class bradatroUtiltiyLog
         Try
             smtp.Host = WebConfigurationManager.AppSettings.Item("SmtpServer")
             Dim eFrom As String = "admin@" & smtp.Host
-            Dim eToO As String = eTo
-            Dim eSub As String = subject
-            myMsg = New MailMessage(eFrom, eToO, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
+            myMsg = New MailMessage(eFrom, eTo, subject, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
                 "<tr><td bgColor='White'><img src='" & WebConfigurationManager.AppSettings.Item("imageFolderUrl") & "header.gif'></td></tr>" & _
                 "<tr><td><br>Dear User: below is included link information from a BroadCast Image Admin group.</td></tr>" & _
                 "<tr><td><br><br>" & eMsg & "</td></tr></table>")
@@ -410,9 +408,8 @@ Public Class bradatroUtiltiyLog
         Try
             smtp.Host = WebConfigurationManager.AppSettings.Item("SmtpServer")
             Dim eFrom As String = "admin@" & smtp.Host
-            Dim eToO As String = eTo
             Dim eSub As String = "File Upload From BroadCast Image Admin"
-            myMsg = New MailMessage(eFrom, eToO, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
+            myMsg = New MailMessage(eFrom, eTo, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
                 "<tr><td bgColor='White'><img src='" & WebConfigurationManager.AppSettings.Item("systemImageFolderUrl") & "header.gif'></td></tr>" & _
                 "<tr><td>The following file has been uploaded to our server<br>" & eMsg & _
                 "</td></tr><tr><td><br><br></td></tr></table>")
@@ -435,10 +432,9 @@ Public Class bradatroUtiltiyLog
         Try
             smtp.Host = WebConfigurationManager.AppSettings.Item("SmtpServer")
             Dim eFrom As String = "admin@" & smtp.Host
-            Dim eToO As String = eTo
             Dim eSub As String = "File Attachment From BroadCast Image Admin"
 
-            myMsg = New MailMessage(eFrom, eToO, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
+            myMsg = New MailMessage(eFrom, eTo, eSub, "<table border=1 cellpadding='0' bgColor='#F7F7DE' cellspacing='0'>" & _
                 "<tr><td bgColor='White'><img src='" & WebConfigurationManager.AppSettings.Item("systemImageFolderUrl") & "header.gif'></td></tr>" & _
                 "<tr><td>The following file has been processed<br>" & eMsg & _
                 "</td></tr><tr><td><br><br></td></tr></table>")
