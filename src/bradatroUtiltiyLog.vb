@@ -156,14 +156,14 @@ Public Class bradatroUtiltiyLog
 
         ' *** Define a database connection (Our Block of code)
         Dim conn As SqlClient.SqlConnection
-        Dim cmdUpdate As SqlClient.SqlCommand
+        Dim cmdDelete As SqlClient.SqlCommand
 
         '== Initialize the database
         conn = globConn
 
 
         '**   "sp" = stored procedure ==> Set it to a CMD object
-        cmdUpdate = New SqlClient.SqlCommand("spDeleteUserByID", conn)
+        cmdDelete = New SqlClient.SqlCommand("spDeleteUserByID", conn)
 
         ' *** Update the database
         ' *** here, I need to open the connection first
@@ -173,15 +173,15 @@ Public Class bradatroUtiltiyLog
 
 
         ' *** Set a text command for adding the values
-        cmdUpdate.CommandType = System.Data.CommandType.StoredProcedure
+        cmdDelete.CommandType = System.Data.CommandType.StoredProcedure
 
         '*** Add the MULTIPLE parameters     ==> APPLICATION SPECIFIC
-        cmdUpdate.Parameters.Add(New SqlClient.SqlParameter("@userID", SqlDbType.Decimal))
-        cmdUpdate.Parameters("@userID").Value = userID
+        cmdDelete.Parameters.Add(New SqlClient.SqlParameter("@userID", SqlDbType.Decimal))
+        cmdDelete.Parameters("@userID").Value = userID
 
 
         Try
-            cmdUpdate.ExecuteNonQuery()     ' Run Command against database to delete
+            cmdDelete.ExecuteNonQuery()     ' Run Command against database to delete
         Catch ex As Exception
             ' *** Close the DB connection
             If (conn.State = ConnectionState.Open) Then
@@ -304,7 +304,7 @@ Public Class bradatroUtiltiyLog
         '**   "sp" = stored procedure ==> Set it to a CMD object
         cmdAuth = New SqlClient.SqlCommand("spSelectUserLogID", conn)
 
-        Dim myCount As Decimal = New Decimal
+        Dim userLogID As Decimal = New Decimal
 
         ' *** here, I need to open the connection first
         If (conn.State = ConnectionState.Closed) Then
@@ -324,7 +324,7 @@ Public Class bradatroUtiltiyLog
 
         Try
             cmdAuth.ExecuteNonQuery()     ' Run Command against database
-            myCount = cmdAuth.Parameters("@myCount").Value
+            userLogID = cmdAuth.Parameters("@myCount").Value
 
 
         Catch ex As Exception
@@ -342,7 +342,7 @@ Public Class bradatroUtiltiyLog
             conn = Nothing
         End If
 
-        Return myCount
+        Return userLogID
 
     End Function
 
@@ -459,7 +459,7 @@ Public Class bradatroUtiltiyLog
         Dim conn As SqlClient.SqlConnection
 
         '== Initialize the database
-        Dim myCount As String = ""
+        Dim password As String = ""
 
         ' *** Open the DB connection (this block is ALWAYS generic
         conn = globConn
@@ -486,7 +486,7 @@ Public Class bradatroUtiltiyLog
 
         Try
             cmdSelect.ExecuteNonQuery()     ' Run Command against database
-            myCount = cmdSelect.Parameters("@password").Value
+            password = cmdSelect.Parameters("@password").Value
 
 
         Catch ex As Exception
@@ -504,7 +504,7 @@ Public Class bradatroUtiltiyLog
             conn = Nothing
         End If
 
-        Return myCount
+        Return password
 
     End Function
 
